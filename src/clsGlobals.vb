@@ -24,7 +24,7 @@ Public Class clsGlobals
     Public AppOrderPage As String = "http://product.example/pricing/"
     Public AppSupportPage As String = "http://product.example/support.aspx"
     Public ApplicationMainWindow As MainWindow
-    Public Registry As New clsRegistry
+    Public Registry As New clsRegistry(PSL, AppName)
     Public StringEncrypt As New clsEncryptor
 
     Private _ChilkatLicence As String = "<CHILKAT_UNLOCK_CODE>"
