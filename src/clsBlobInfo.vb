@@ -40,7 +40,8 @@ Public Class clsBlobInfo
     Public Function IsLessThan(Other As clsBlobInfo) As Boolean
         Dim otherNumber As System.Version = Other.VersionNumber
         If otherNumber Is Nothing Then Return False
-        Return VersionNumber Is Nothing OrElse VersionNumber < otherNumber
+        Dim ownNumber As System.Version = VersionNumber
+        Return ownNumber Is Nothing OrElse ownNumber < otherNumber
     End Function
 
     Public ReadOnly Property VersionText As String
