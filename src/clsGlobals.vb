@@ -303,7 +303,7 @@ Public Class clsGlobals
     Public Function ApplicationServiceStart() As Boolean
         Try
             If ApplicationServerServiceName.Length > 0 Then
-                Dim serviceController As New System.ServiceProcess.ServiceController(ApplicationServerServiceName)
+                Using serviceController As New System.ServiceProcess.ServiceController(ApplicationServerServiceName)
                 ' ServiceController only contacts the service when Status is read, so a service
                 ' that is not installed throws here and ends in SystemError.
                 If serviceController.Status = ServiceProcess.ServiceControllerStatus.Stopped Then
@@ -318,6 +318,7 @@ Public Class clsGlobals
                 Else
                     Return True
                 End If
+                End Using
             Else
                 Return False
             End If
@@ -479,7 +480,7 @@ Public Class clsGlobals
             If strMessageErrLast.Length > 170 Then
                 strMessageErrLast = Mid$(strMessageErrLast, 1, 170) + "..."
             End If
-            MessageBox.Show($"A System Error Has Occurred", $"{strMessageErrLast} From {ProcName}", MessageBoxButton.YesNo, MessageBoxImage.Error)
+            MessageBox.Show($"{strMessageErrLast} From {ProcName}", $"A System Error Has Occurred", MessageBoxButton.OK, MessageBoxImage.Error)
         Catch
             ' The dialog must never raise a second error, so any failure in it is only recorded
             ' here.
