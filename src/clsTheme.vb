@@ -115,8 +115,6 @@ Public Class clsTheme
         ' reached.
         On Error Resume Next
 
-        ' RedBrush, ChatBackgroundError and ChatBackgroundNotification are not set here, so after
-        ' the dark themes they keep their dark values.
         SelectedTheme = ThemeStyle.Light
 
         BackgroundDarkestColor = FromArgb(255, 255, 255, 255)
@@ -154,6 +152,10 @@ Public Class clsTheme
 
         ChatBackgroundSent = New SolidColorBrush(FromArgb(255, 221, 222, 239))
         ChatBackgroundReceived = New SolidColorBrush(FromArgb(255, 248, 249, 251))
+        ChatBackgroundError = New SolidColorBrush(Colors.LightCoral)
+        ChatBackgroundNotification = New SolidColorBrush(Colors.LightGreen)
+        RedBrush = New SolidColorBrush(FromArgb(255, 233, 0, 27))
+        GreenBrush = New SolidColorBrush(FromArgb(255, 118, 183, 42))
 
         GridHoverColor = FromArgb(255, 230, 242, 250)
         GridSelectedColor = FromArgb(255, 205, 230, 247)
@@ -175,8 +177,7 @@ Public Class clsTheme
 
     Public Sub SetBlueTheme()
 
-        ' A failing statement is skipped and the rest still run. The chat error and notification
-        ' brushes and RedBrush are not set here.
+        ' A failing statement is skipped and the rest still run.
         On Error Resume Next
 
         SelectedTheme = ThemeStyle.Blue
@@ -216,6 +217,10 @@ Public Class clsTheme
 
         ChatBackgroundSent = New SolidColorBrush(FromArgb(255, 221, 222, 239))
         ChatBackgroundReceived = New SolidColorBrush(FromArgb(255, 248, 249, 251))
+        ChatBackgroundError = New SolidColorBrush(Colors.LightCoral)
+        ChatBackgroundNotification = New SolidColorBrush(Colors.LightGreen)
+        RedBrush = New SolidColorBrush(FromArgb(255, 233, 0, 27))
+        GreenBrush = New SolidColorBrush(FromArgb(255, 118, 183, 42))
 
         GridHoverColor = FromArgb(255, 230, 231, 239)
         GridSelectedColor = FromArgb(255, 196, 213, 255)
@@ -422,6 +427,8 @@ Public Class clsTheme
 
         ChatBackgroundError = New SolidColorBrush(Colors.LightCoral)
         ChatBackgroundNotification = New SolidColorBrush(Colors.LightGreen)
+        RedBrush = New SolidColorBrush(FromArgb(255, 233, 0, 27))
+        GreenBrush = New SolidColorBrush(FromArgb(255, 118, 183, 42))
 
         GridHoverColor = FromArgb(255, 230, 242, 250)
         GridSelectedColor = FromArgb(255, 201, 222, 245)
