@@ -201,8 +201,7 @@ Public Class clsGlobals
                 ' A missing file gives "No local instance.", while an exception gives "". Callers
                 ' see three distinct outcomes.
                 If My.Computer.FileSystem.FileExists(ApplicationServerExePath) Then
-                    Dim applicationVersion As String = FileVersionInfo.GetVersionInfo(ApplicationServerExePath).FileVersion
-                    Return applicationVersion
+                    Return FileVersionInfo.GetVersionInfo(ApplicationServerExePath).FileVersion
                 Else
                     Return "No local instance."
                 End If
@@ -215,8 +214,7 @@ Public Class clsGlobals
         Get
             Try
                 If My.Computer.FileSystem.FileExists(ApplicationMessageReaderExePath) Then
-                    Dim applicationVersion As String = FileVersionInfo.GetVersionInfo(ApplicationMessageReaderExePath).FileVersion
-                    Return applicationVersion
+                    Return FileVersionInfo.GetVersionInfo(ApplicationMessageReaderExePath).FileVersion
                 Else
                     Return "No local instance."
                 End If
@@ -229,8 +227,7 @@ Public Class clsGlobals
         Get
             Try
                 If My.Computer.FileSystem.FileExists(ApplicationMessageProcessorExePath) Then
-                    Dim applicationVersion As String = FileVersionInfo.GetVersionInfo(ApplicationMessageProcessorExePath).FileVersion
-                    Return applicationVersion
+                    Return FileVersionInfo.GetVersionInfo(ApplicationMessageProcessorExePath).FileVersion
                 Else
                     Return "No local instance."
                 End If
@@ -501,9 +498,9 @@ Public Class clsEncryptor
         Try
             Dim plaintextBytes() As Byte = System.Text.Encoding.Unicode.GetBytes(plaintext)
             Dim ms As New System.IO.MemoryStream
-            Using ndesEncStream As New CryptoStream(DirectCast(ms, Stream), TripleDes.CreateEncryptor(), CryptoStreamMode.Write)
-                ndesEncStream.Write(DirectCast(plaintextBytes, Byte()), 0, DirectCast(plaintextBytes.Length(), Integer))
-                ndesEncStream.FlushFinalBlock()
+            Using encStream As New CryptoStream(ms, TripleDes.CreateEncryptor(), CryptoStreamMode.Write)
+                encStream.Write(plaintextBytes, 0, plaintextBytes.Length)
+                encStream.FlushFinalBlock()
 
                 Return Convert.ToBase64String(ms.ToArray())
             End Using
@@ -522,7 +519,7 @@ Public Class clsEncryptor
             Dim encryptedBytes() As Byte = Convert.FromBase64String(encryptedtext)
 
             Dim ms As New System.IO.MemoryStream
-            Using decStream As New CryptoStream(DirectCast(ms, Stream), TripleDes.CreateDecryptor(), CryptoStreamMode.Write)
+            Using decStream As New CryptoStream(ms, TripleDes.CreateDecryptor(), CryptoStreamMode.Write)
                 decStream.Write(encryptedBytes, 0, encryptedBytes.Length)
                 decStream.FlushFinalBlock()
 
