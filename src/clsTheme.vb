@@ -576,9 +576,7 @@ Public Class clsTheme
     Private Function FromHex(ByVal Hex As String) As SolidColorBrush
 
         Try
-            Dim sc As New SolidColorBrush
-            sc = New BrushConverter().ConvertFrom(Hex)
-            Return sc
+            Return New BrushConverter().ConvertFrom(Hex)
         Catch ex As Exception
             Return Nothing
         End Try
