@@ -599,7 +599,6 @@ Partial Public Class MainWindow
                     File.Open(FileName, FileMode.Open, FileAccess.Read, FileShare.None).Close()
                 Catch ex As IOException
                     Return True
-                Finally
                 End Try
                 Return False
             End If
